@@ -190,7 +190,7 @@ Public Class XeroAPI
             ' Tracking options are matched to users by trimmed "First Last" name, so two enabled
             ' users with the same name would be ambiguous. Finding any such pair makes ErrorList
             ' non-empty, which stops the rest of the setup.
-            Dim duplicates = (From u In allUsers Where u.UserEnabled Group By g = u.UserFirstName.Trim & " " & u.UserLastName.Trim Into gby = Group Where gby.Count >= 2 Select $"Duplicate user {g} found. Id's: {String.Join(" and ", (From x In gby Select x.UserID.ToString))}").ToList
+            Dim duplicates = (From u In allUsers Where u.UserEnabled Group By g = u.UserFirstName.Trim & " " & u.UserLastName.Trim Into gby = Group Where gby.Count >= 2 Select $"Duplicate user {g} found. Id's: {String.Join(" and ", (From x In gby Select x.UserID))}").ToList
             Dim notunique As String = String.Join(Environment.NewLine, duplicates)
             If notunique <> "" Then Log(notunique, True)
 

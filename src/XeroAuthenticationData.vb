@@ -16,7 +16,7 @@ Public Class XeroAuthenticationData
         EndPoint = "https://api.xero.com/api.xro/2.0/"
         ' The relative path resolves against the process working directory, not the executable's
         ' folder. A missing file throws here.
-        Certificate = System.IO.File.ReadAllBytes(".\\bpaxerokey.pfx")
+        Certificate = System.IO.File.ReadAllBytes("bpaxerokey.pfx")
         Key = xeroAPIKey
         Password =Config.getXeroCertificatePassword()
     End Sub
