@@ -199,15 +199,15 @@ Namespace Xero.Api.Core.Endpoints
         End Sub
 
         ''' <summary>
-        ''' One equality, Field = "value", the field in any case; InvoiceNumber is the invoice's Number.
+        ''' The endpoint's records that meet one equality, Field = "value", the field in any case;
+        ''' InvoiceNumber is the invoice's Number. The endpoint itself stays unfiltered.
         ''' </summary>
         Public Function Where(filter As String) As XeroEndpoint(Of T)
             Dim m = Regex.Match(filter, "^\s*(\w+)\s*==?\s*""(.*)""\s*$")
             Dim field = If(m.Groups(1).Value.Equals("InvoiceNumber", StringComparison.OrdinalIgnoreCase), "Number", m.Groups(1).Value)
             Dim member = GetType(T).GetProperty(field, BindingFlags.IgnoreCase Or BindingFlags.Public Or BindingFlags.Instance)
             If Not m.Success OrElse member Is Nothing Then Throw New ValidationException({$"Invalid filter: {filter}"})
-            _filter = Function(r) CStr(member.GetValue(r)) = m.Groups(2).Value
-            Return Me
+            Return New XeroEndpoint(Of T)(Api) With {._filter = Function(r) CStr(member.GetValue(r)) = m.Groups(2).Value}
         End Function
 
         Public Function Find() As IEnumerable(Of T)
