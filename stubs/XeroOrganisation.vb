@@ -60,8 +60,9 @@ Namespace Xero.Api.Core
         ''' </summary>
         Friend Function Validate(record As CoreData, update As Boolean) As List(Of String)
             Dim errors As New List(Of String)
-            Dim others = ListOf(record.GetType).Cast(Of CoreData).Where(Function(r) r.Id <> record.Id).ToList
-            If update AndAlso others.Count = ListOf(record.GetType).Count Then Return New List(Of String) From {$"{record.GetType.Name} {record.Id} not found."}
+            Dim stored = ListOf(record.GetType).Cast(Of CoreData).FirstOrDefault(Function(r) r.Id = record.Id)
+            If update AndAlso stored Is Nothing Then Return New List(Of String) From {$"{record.GetType.Name} {record.Id} not found."}
+            Dim others = ListOf(record.GetType).Cast(Of CoreData).Where(Function(r) r IsNot stored).ToList
             Select Case True
                 Case TypeOf record Is Contact
                     Dim name = CType(record, Contact).Name
@@ -73,7 +74,7 @@ Namespace Xero.Api.Core
                     If others.Cast(Of Item).Any(Function(i) String.Equals(i.Code, code, StringComparison.OrdinalIgnoreCase)) Then errors.Add($"Item code '{code}' already exists.")
                 Case TypeOf record Is Invoice
                     Dim inv As Invoice = record
-                    If update AndAlso Records(Of Invoice).First(Function(i) i.Id = inv.Id).Status = Model.Status.InvoiceStatus.Voided Then
+                    If update AndAlso CType(stored, Invoice).Status = Model.Status.InvoiceStatus.Voided Then
                         inv.Status = Model.Status.InvoiceStatus.Voided
                         errors.Add("This document cannot be edited as it has a status of Voided.")
                     End If
