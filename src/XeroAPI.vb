@@ -212,6 +212,7 @@ Public Class XeroAPI
 
                         Log(ex.Message, True)
                         Log(String.Join(Environment.NewLine, (From ve In ex.ValidationErrors Select ve.Message)), True)
+                        Exit Sub
 
                     End Try
 
@@ -901,7 +902,7 @@ Public Class XeroAPI
                             Else
                                 ' This stored ID is what refunds and allocations later send as the
                                 ' prepayment Id.
-                                glitem.XeroGUID = ret.OverpaymentID
+                                glitem.XeroGUID = ret.PrepaymentID
                                 glitem.GLHistory = TransactionHistoryFormatter.TransactionEdited(glitem.GLHistory, updater.UserFirstLastName, "", "Exported to Xero")
                                 _uow.CommitChanges()
                                 Log(desc & " inserted")

@@ -97,7 +97,7 @@ Namespace Xero.Api.Core
 
         ''' <summary>
         ''' Stores a record that Validate took: a new one gets its Id, and a received prepayment makes
-        ''' a prepayment of its total, whose Id comes back in OverpaymentID.
+        ''' a prepayment of its total, whose Id comes back in PrepaymentID.
         ''' </summary>
         Friend Sub Keep(record As CoreData, update As Boolean)
             Dim list = ListOf(record.GetType)
@@ -108,8 +108,8 @@ Namespace Xero.Api.Core
             record.Id = Guid.NewGuid
             If TypeOf record Is BankTransaction Then
                 Dim bt As BankTransaction = record
-                bt.OverpaymentID = Guid.NewGuid
-                _prepayments(bt.OverpaymentID) = Total(bt.LineItems, bt.LineAmountTypes)
+                bt.PrepaymentID = Guid.NewGuid
+                _prepayments(bt.PrepaymentID) = Total(bt.LineItems, bt.LineAmountTypes)
             End If
             list.Add(Copy(record))
         End Sub

@@ -365,7 +365,7 @@ Namespace Xero.Api.Core.Model
         Public Property Reference As String
         Public Property LineAmountTypes As Types.LineAmountType
         Public Property LineItems As List(Of LineItem)
-        Public Property OverpaymentID As Guid
+        Public Property PrepaymentID As Guid
     End Class
 
     Public Class Prepayment

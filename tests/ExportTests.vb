@@ -119,12 +119,20 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub InitialiseTrackingCategories_RefusesDuplicateUserNames()
+    Public Sub InitialiseTrackingCategories_LogsDuplicateUserNamesAndARefusedCategory()
         Insert("Users", 4, "Ann ", "Lee", True, Nothing)
         Dim api = Connected()
         api.InitialiseTrackingCategories()
         Assert.Equal("Duplicate user Ann Lee found. Id's: 1 and 4" & Environment.NewLine, api.ErrorList)
         Assert.Empty(Organisation.TrackingCategories.Find)
+
+        ' Connect's lookup misses a category named in other case, and Xero refuses to create it again.
+        Exec("DELETE FROM Users WHERE UserID = @0", 4)
+        Organisation.Create(New TrackingCategory With {.Name = "PRACTITIONER"})
+        api = Connected()
+        api.InitialiseTrackingCategories()
+        Assert.EndsWith("The tracking category 'Practitioner' already exists." & Environment.NewLine, api.ErrorList)
+        Assert.False(api.TrackingCategoriesInitialised)
     End Sub
 
     <Fact>
