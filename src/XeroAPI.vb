@@ -245,9 +245,9 @@ Public Class XeroAPI
                     Next
 
                     'Add new users
-                    Dim def = allUsers.Where(Function(u) u.UserEnabled = True And u.XeroGUID = Guid.Empty)
-                    If def.Count > 0 Then
-                        Dim newOpts = (From q In def Select New [Option] With {.Name = q.UserFirstName.Trim & " " & q.UserLastName.Trim}).ToList
+                    Dim newUsers = allUsers.Where(Function(u) u.UserEnabled = True And u.XeroGUID = Guid.Empty)
+                    If newUsers.Count > 0 Then
+                        Dim newOpts = (From q In newUsers Select New [Option] With {.Name = q.UserFirstName.Trim & " " & q.UserLastName.Trim}).ToList
                         ' The returned options carry no user key, so they are matched back to
                         ' users by name. This is why duplicate names are refused earlier.
                         For Each newOpt In APICall(Action.Insert, "Tracking Category Option").TrackingCategories.Item(_xeroTrackingCategory.Id).Add(newOpts)
@@ -926,10 +926,10 @@ Public Class XeroAPI
         Dim ptoinsert As New List(Of Xero.Api.Core.Model.Payment)
 
         ' Only refunds of type 3 with status below 5 inside the date range are considered.
-        Dim prepay As New XPCollection(Of GeneralLedger)(_uow, CriteriaOperator.And(GeneralLedger.Fields.GLTransactionDateTime >= startDate, GeneralLedger.Fields.GLTransactionDateTime < endDate.AddDays(1), GeneralLedger.Fields.GLTransactionTypeID = 3, GeneralLedger.Fields.InvoiceStatus < 5))
+        Dim refundGLs As New XPCollection(Of GeneralLedger)(_uow, CriteriaOperator.And(GeneralLedger.Fields.GLTransactionDateTime >= startDate, GeneralLedger.Fields.GLTransactionDateTime < endDate.AddDays(1), GeneralLedger.Fields.GLTransactionTypeID = 3, GeneralLedger.Fields.InvoiceStatus < 5))
 
         For Each r As DataRow In dv.ToTable.Rows
-            Dim glitem = prepay.Lookup(r.Item("GLGUID"))
+            Dim glitem = refundGLs.Lookup(r.Item("GLGUID"))
             If glitem IsNot Nothing AndAlso glitem.XeroGUID = Guid.Empty Then
                 '2 records, original and void
                 For Each record In glitem.GeneralLedgerPayments
@@ -966,7 +966,7 @@ Public Class XeroAPI
 
                         ' The type check stops a GL row of another type with the same number from
                         ' being matched.
-                        Dim glitem = (From g In prepay Where (g.Client.FriendlyClientID & "-" & g.GLID) = ret.Reference.Substring(ret.Reference.IndexOf(":") + 1).Trim And g.GLTransactionTypeID = 3).FirstOrDefault
+                        Dim glitem = (From g In refundGLs Where (g.Client.FriendlyClientID & "-" & g.GLID) = ret.Reference.Substring(ret.Reference.IndexOf(":") + 1).Trim And g.GLTransactionTypeID = 3).FirstOrDefault
                         If glitem IsNot Nothing Then
 
                             Dim trnum = glitem.Client.FriendlyClientID & "-" & glitem.GLID
@@ -1029,10 +1029,10 @@ Public Class XeroAPI
         If toallocate.Count > 0 Then
 
             ' Allocations are sent one at a time, each with its own audit row and one-second wait.
-            For Each ray In toallocate
+            For Each pair In toallocate
 
-                Dim glpay = ray.Item1
-                Dim allo = ray.Item2
+                Dim glpay = pair.Item1
+                Dim allo = pair.Item2
 
                 Dim desc = "Allocation of payment " & glpay.GLGUID.GLID.ToString & " to invoice " & glpay.GLPaymentForGLGUID.GLID.ToString & " for " & glpay.GLPaymentForGLGUID.Client.ClientFirstLastName
 
