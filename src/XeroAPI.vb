@@ -231,7 +231,7 @@ Public Class XeroAPI
                             If name <> opt.Name Then
                                 opt.Name = name
                                 APICall(Action.Read, "Tracking Category Option").TrackingCategories.Item(_xeroTrackingCategory.Id).UpdateOption(opt)
-                                Log("Tracking Category Option " & Chr(34) & opt.Name & Chr(34) & " updated")
+                                Log("Tracking Category Option " & ControlChars.Quote & opt.Name & ControlChars.Quote & " updated")
                             End If
                         Next
 
@@ -239,7 +239,7 @@ Public Class XeroAPI
                         For Each usr In allUsers.Where(Function(u) u.XeroGUID = Guid.Empty And u.UserFirstName.Trim & " " & u.UserLastName.Trim = opt.Name)
                             usr.XeroGUID = opt.Id
                             _uow.CommitChanges()
-                            Log("Tracking Category Option " & Chr(34) & opt.Name & Chr(34) & " found")
+                            Log("Tracking Category Option " & ControlChars.Quote & opt.Name & ControlChars.Quote & " found")
                         Next
 
                     Next
@@ -255,7 +255,7 @@ Public Class XeroAPI
                             For Each usr In allUsers.Where(Function(u) u.UserFirstName.Trim & " " & u.UserLastName.Trim = newOpt.Name)
                                 usr.XeroGUID = newOpt.Id
                                 _uow.CommitChanges()
-                                Log("Tracking Category Option " & Chr(34) & newOpt.Name & Chr(34) & " inserted")
+                                Log("Tracking Category Option " & ControlChars.Quote & newOpt.Name & ControlChars.Quote & " inserted")
                             Next
                         Next
                         ' The category is read again so that its Options include the ones just
@@ -300,7 +300,7 @@ Public Class XeroAPI
             Else
                 _xeroBankAccount = accounts.Find(Function(a) a.Code = bankAccNo)
                 If _xeroBankAccount Is Nothing Then
-                    Log($"Bank Account {Chr(34)}{bankAccNo}{Chr(34)} not found.", True)
+                    Log($"Bank Account {ControlChars.Quote}{bankAccNo}{ControlChars.Quote} not found.", True)
                 End If
             End If
 
@@ -310,7 +310,7 @@ Public Class XeroAPI
                 For Each acc In itms.Select(Function(itm) itm.AccountGUID).Distinct.ToList
                     Dim bpaAcc = _uow.FindObject(Of myPractice.Data.Account)(myPractice.Data.Account.Fields.AccountGUID = acc)
                     If accounts.Find(Function(a) a.Code = bpaAcc.AccountAbbreviation) Is Nothing Then
-                        Log($"Sales Account {Chr(34)}{bpaAcc.AccountAbbreviation}{Chr(34)} not found.", True)
+                        Log($"Sales Account {ControlChars.Quote}{bpaAcc.AccountAbbreviation}{ControlChars.Quote} not found.", True)
                     End If
                 Next
             End If
@@ -380,7 +380,7 @@ Public Class XeroAPI
                         ' of reporting a failure.
                         If cont.Id = Guid.Empty Then
 
-                            Dim xcont = APICall(Action.Read, "Contacts").Contacts.Where("Name = " & Chr(34) & cont.Name & Chr(34)).Find.FirstOrDefault
+                            Dim xcont = APICall(Action.Read, "Contacts").Contacts.Where("Name = " & ControlChars.Quote & cont.Name & ControlChars.Quote).Find.FirstOrDefault
 
                             If xcont Is Nothing Then
                                 Log($"Contact ""{cont.Name}"" insert failed", True)
@@ -507,7 +507,7 @@ Public Class XeroAPI
                         ' adopted if it is found.
                         If itm.Id = Guid.Empty Then
 
-                            Dim xitm = APICall(Action.Read, "Items").Items.Where("Code = " & Chr(34) & itm.Code & Chr(34)).Find.FirstOrDefault
+                            Dim xitm = APICall(Action.Read, "Items").Items.Where("Code = " & ControlChars.Quote & itm.Code & ControlChars.Quote).Find.FirstOrDefault
 
                             If xitm Is Nothing Then
                                 Log($"Item ""{itm.Code}"" insert failed", True)
