@@ -49,17 +49,14 @@ Public Class XeroCertificateAuthenticator
     End Sub
 
     Public Function GetSignature(consumer As IConsumer, user As IUser, uri As System.Uri, verb As String, ByVal consumer1 As IConsumer) As String Implements IAuthenticator.GetSignature
-        Dim rftoken As New Xero.Api.Infrastructure.OAuth.Token(consumer.ConsumerKey, consumer.ConsumerSecret)
+        Dim token As New Xero.Api.Infrastructure.OAuth.Token(consumer.ConsumerKey, consumer.ConsumerSecret)
         ' The consumer key doubles as the token key, so no per-user access token is involved in
         ' signing.
-        rftoken.TokenKey = consumer.ConsumerKey
+        token.TokenKey = consumer.ConsumerKey
         Dim signer = New Xero.Api.Infrastructure.OAuth.Signing.RsaSha1Signer()
-        Dim Signature As String = String.Empty
-
 
         ' Signs with RSA-SHA1 using the certificate's private key.
-        Signature = signer.CreateSignature(_certificate, rftoken, uri, verb)
-        Return (Signature)
+        Return signer.CreateSignature(_certificate, token, uri, verb)
     End Function
 
     Public Function GetToken(consumer As IConsumer, user As IUser) As IToken Implements IAuthenticator.GetToken
